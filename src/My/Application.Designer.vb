@@ -17,7 +17,9 @@ Namespace My
             ' True throws in WindowsFormsApplicationBase.Run under Mono.
             Me.IsSingleInstance = False
             Me.EnableVisualStyles = True
-            Me.SaveMySettingsOnExit = True
+            ' False: Mono's settings provider saves the unchanged OleDbConnection setting as an empty
+            ' value, which breaks every later start; the program never changes a setting.
+            Me.SaveMySettingsOnExit = False
             Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
         End Sub
 
