@@ -39,12 +39,10 @@ Public Class frmEachSender
                 _bgwSend.CancelAsync()
 
                 Logger.LogWrite("送信用BackgroundWorker終了処理を実行", Logger.MessageType.Debug, Nothing)
-                ' IsBusy clears only when the completion message is handled on the UI thread, so
-                ' this wait must pump messages; a plain sleep loop would never end.
-                While (_bgwSend.IsBusy = True)
-                    System.Windows.Forms.Application.DoEvents()
-                    System.Threading.Thread.Sleep(100)
-                End While
+                ' The completion handler shows the result window and then closes this form again;
+                ' closing it from within this handler would leave the program running.
+                e.Cancel = True
+                Return
             Else
                 e.Cancel = True
                 Return

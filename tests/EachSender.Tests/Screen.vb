@@ -1,9 +1,10 @@
 Imports System.Diagnostics
+Imports System.Runtime.InteropServices
 Imports System.Threading
 
 ''' <summary>
 ''' What a person does on EachSender's windows, done with xdotool on the X display: find a window by
-''' its title, click a button, close a window with the close box that Mono draws on its title bar.
+''' its title, click a button, answer a message box, close a window.
 ''' </summary>
 Public Module Screen
 
@@ -61,30 +62,51 @@ Public Module Screen
         Return WaitWindow(Function(t) t = title, seconds)
     End Function
 
+    ''' <summary>Clicks at a point of a window, counted from its top left corner.</summary>
+    Private Sub ClickAt(ByVal id As String, ByVal x As Integer, ByVal y As Integer)
+        Xdo(String.Format("mousemove --window {0} {1} {2} click 1", id, x, y))
+    End Sub
+
     Public Sub Click(ByVal id As String)
         Dim g = Geometry(id)
-        Xdo(String.Format("mousemove {0} {1} click 1", g("X") + g("WIDTH") \ 2, g("Y") + g("HEIGHT") \ 2))
+        ClickAt(id, g("WIDTH") \ 2, g("HEIGHT") \ 2)
     End Sub
 
-    ''' <summary>Clicks the button with this text on the dialog with this title.</summary>
-    Public Sub Answer(ByVal dialogTitle As String, ByVal button As String)
+    ''' <summary>Answers the message box with this title by a key: Return for OK, Escape for Cancel.</summary>
+    Public Sub Answer(ByVal dialogTitle As String, ByVal key As String)
         Dim dialog As String = WaitWindow(dialogTitle, 30)
         Assert.True(dialog IsNot Nothing, "no dialog " & dialogTitle)
-        Dim g = Geometry(dialog)
-        Dim target As String = WaitWindow(Function(t) t = button, 10)
-        For Each id As String In Xdo("search --onlyvisible --name .").Split(ControlChars.Lf)
-            If id <> "" AndAlso Xdo("getwindowname " & id) = button Then
-                Dim b = Geometry(id)
-                If b("X") >= g("X") AndAlso b("Y") >= g("Y") AndAlso b("X") < g("X") + g("WIDTH") AndAlso b("Y") < g("Y") + g("HEIGHT") Then target = id
-            End If
-        Next
-        Click(target)
+        Thread.Sleep(300)
+        Xdo("windowfocus --sync " & dialog)
+        Xdo("key " & key)
     End Sub
 
-    ''' <summary>Closes a window with the close box at the right of its title bar.</summary>
+    <StructLayout(LayoutKind.Explicit, Size:=192)>
+    Private Structure XClientMessageEvent
+        <FieldOffset(0)> Public Type As Integer
+        <FieldOffset(16)> Public SendEvent As Integer
+        <FieldOffset(24)> Public Display As IntPtr
+        <FieldOffset(32)> Public Window As IntPtr
+        <FieldOffset(40)> Public MessageType As IntPtr
+        <FieldOffset(48)> Public Format As Integer
+        <FieldOffset(56)> Public Data0 As IntPtr
+        <FieldOffset(64)> Public Data1 As IntPtr
+    End Structure
+
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal name As IntPtr) As IntPtr
+    Private Declare Function XInternAtom Lib "libX11.so.6" (ByVal display As IntPtr, ByVal name As String, ByVal onlyIfExists As Boolean) As IntPtr
+    Private Declare Function XSendEvent Lib "libX11.so.6" (ByVal display As IntPtr, ByVal window As IntPtr, ByVal propagate As Boolean, ByVal mask As IntPtr, ByRef message As XClientMessageEvent) As Integer
+    Private Declare Function XCloseDisplay Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
+
+    ''' <summary>Closes a window as its close box does: the window manager's WM_DELETE_WINDOW message.</summary>
     Public Sub CloseWindow(ByVal id As String)
-        Dim g = Geometry(id)
-        Xdo(String.Format("mousemove {0} {1} click 1", g("X") + g("WIDTH") - 15, g("Y") + 11))
+        Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
+        Dim message As New XClientMessageEvent With {
+            .Type = 33, .Display = display, .Window = New IntPtr(Long.Parse(id)), .Format = 32,
+            .MessageType = XInternAtom(display, "WM_PROTOCOLS", False),
+            .Data0 = XInternAtom(display, "WM_DELETE_WINDOW", False)}
+        XSendEvent(display, message.Window, False, IntPtr.Zero, message)
+        XCloseDisplay(display)
     End Sub
 
     ''' <summary>Waits for the process to end; a run that hangs is killed and fails the test.</summary>
