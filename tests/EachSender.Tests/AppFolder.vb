@@ -24,7 +24,12 @@ Public Class AppFolder
         Next
         Sql("db/C7ProDB.mdb", File.ReadAllText(IO.Path.Combine(bin, "db", "C7ProDB.sql")))
         Sql("db/C7ProMailDB.mdb", File.ReadAllText(IO.Path.Combine(bin, "db", "C7ProMailDB.sql")))
-        If withLogDb Then Sql(LogDb, File.ReadAllText(IO.Path.Combine(bin, "log", "LogData.sql")))
+        If withLogDb Then CreateLogDb()
+    End Sub
+
+    ''' <summary>Makes this month's log database from the shipped schema.</summary>
+    Public Sub CreateLogDb()
+        Sql(LogDb, File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "log", "LogData.sql")))
     End Sub
 
     ''' <summary>Runs SQL on an SQLite file of the folder with the sqlite3 shell; rows come back as a|b lines.</summary>

@@ -6,12 +6,12 @@ Public Class BulkMailTests
         Using app As New AppFolder(), smtp As New SmtpSink()
             app.Write("案内.txt", "資料")
             app.Write("TPCSendMailList.xml", DataSet(
-                MailInfo(smtp.Port, "[[ %顧客名% ]]様へのご案内", "[[ %顧客名(姓)% ]]様 担当[[ %担当者% ]] ｺﾞｱﾝﾅｲ",
+                MailInfoTable(smtp.Port, "[[ %顧客名% ]]様へのご案内", "[[ %顧客名(姓)% ]]様 担当[[ %担当者% ]] ｺﾞｱﾝﾅｲ",
                          attachments:=IO.Path.Combine(app.Path, "案内.txt") & "<>" & "/no/such/file.pdf", notification:="1"),
                 Customer(1, "山田 太郎", "taro@example.com"), Customer(1, "山田 太郎", "taro@example.net"),
                 Customer(2, "ﾔﾏﾓﾄ ﾊﾅｺ", "hanako@example.com")))
             app.Write("TMobileSendMailList.xml", DataSet(
-                MailInfo(smtp.Port, "携帯", "[[ %顧客名% ]]様"),
+                MailInfoTable(smtp.Port, "携帯", "[[ %顧客名% ]]様"),
                 Customer(1, "山田 太郎", "taro@example.jp"), Customer(3, "佐藤 次郎", "jiro@example.jp")))
             app.Sql("db/C7ProDB.mdb", "INSERT INTO 顧客マスタ (顧客番号, 接客履歴) VALUES (1, '前回'), (2, ''), (3, '');")
 
@@ -52,7 +52,7 @@ Public Class BulkMailTests
     Public Sub PopLoginFirstWithNoPop3ServerFailsEachMailAndRecordsNothing()
         Using app As New AppFolder(), smtp As New SmtpSink()
             app.Write("TPCSendMailList.xml", DataSet(
-                MailInfo(smtp.Port, auth:=3, popPort:=SmtpSink.ClosedPort()),
+                MailInfoTable(smtp.Port, auth:=3, popPort:=SmtpSink.ClosedPort()),
                 Customer(1, "山田 太郎", "taro@example.com"), Customer(2, "鈴木 一郎", "ichiro@example.com")))
             app.Sql("db/C7ProDB.mdb", "INSERT INTO 顧客マスタ (顧客番号, 接客履歴) VALUES (1, ''), (2, '');")
 

@@ -8,7 +8,7 @@ Public Module Lists
     End Function
 
     ''' <summary>The MailInfo table: the mail and the sending account.</summary>
-    Public Function MailInfo(ByVal smtpPort As Integer, Optional ByVal subject As String = "ご案内",
+    Public Function MailInfoTable(ByVal smtpPort As Integer, Optional ByVal subject As String = "ご案内",
                              Optional ByVal body As String = "本文", Optional ByVal auth As Integer = 0,
                              Optional ByVal popPort As Integer = 110, Optional ByVal attachments As String = "",
                              Optional ByVal notification As String = "0", Optional ByVal email As String = "sales@example.com",

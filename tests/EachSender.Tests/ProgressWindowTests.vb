@@ -5,7 +5,7 @@ Public Class ProgressWindowTests
 
     Private Shared Function SlowRun(ByVal app As AppFolder, ByVal smtp As SmtpSink, ByVal customers As Integer) As Diagnostics.Process
         smtp.Delay = 700
-        Dim rows As New List(Of String) From {MailInfo(smtp.Port)}
+        Dim rows As New List(Of String) From {MailInfoTable(smtp.Port)}
         For i As Integer = 1 To customers
             rows.Add(Customer(i, "顧客" & i, "c" & i & "@example.com"))
         Next
@@ -48,7 +48,9 @@ Public Class ProgressWindowTests
             Assert.Equal(sent, smtp.Count)
             CloseWindow(result)
             WaitExit(p)
-            Assert.Equal(15 - sent, Regex.Matches(app.ReadShiftJis("EachSender_SendMailResult.log"), "様：未送信").Count)
+            ' Each customer was either mailed or is listed as not sent.
+            Dim unsent = Regex.Matches(app.ReadShiftJis("EachSender_SendMailResult.log"), "顧客番号(\d+) 顧客\d+様：未送信").Cast(Of Match).Select(Function(m) CInt(m.Groups(1).Value))
+            Assert.Equal(Enumerable.Range(1, 15).Where(Function(n) smtp.MessageTo("c" & n & "@example.com") Is Nothing), unsent)
         End Using
     End Sub
 
@@ -56,11 +58,18 @@ Public Class ProgressWindowTests
     Public Sub LockFileIsRewrittenWhileOpenAndDeletedWhenTheWindowCloses()
         Using app As New AppFolder(), smtp As New SmtpSink()
             Dim p = SlowRun(app, smtp, 25)
-            WaitFor(Function() app.Exists("eachsenderlock"), 30, "the lock file")
-            Dim first As String = app.ReadShiftJis("eachsenderlock")
-            Assert.Matches("^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d\r\nL$", first)
-            WaitFor(Function() app.ReadShiftJis("eachsenderlock") <> first, 15, "the lock file to be rewritten")
-            Assert.Matches("^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d\r\nL$", app.ReadShiftJis("eachsenderlock"))
+            ' The file holds the time it was written and the UniqueName.
+            Dim lock = Function() As String
+                           Dim text As String = ""
+                           Try
+                               text = app.ReadShiftJis("eachsenderlock")
+                           Catch ex As IOException
+                           End Try
+                           Return If(Regex.IsMatch(text, "^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d\r\nL$"), text, "")
+                       End Function
+            WaitFor(Function() lock() <> "", 30, "the lock file")
+            Dim first As String = lock()
+            WaitFor(Function() lock() <> "" AndAlso lock() <> first, 15, "the lock file to be rewritten")
 
             ' Closing the progress window asks too; OK stops the run.
             CloseWindow(WaitWindow(Function(t) Regex.IsMatch(t, "^\d+%$")))

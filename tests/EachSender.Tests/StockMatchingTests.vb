@@ -19,8 +19,8 @@ Public Class StockMatchingTests
             SendResult(13, 1, ""), SendResult(14, 0, "帯送信(自動) 物件No-500", obiDate:="2026/12/01"),
             Stock(500, 2)))
         ' CustMailList is not read in this mode: the addresses come from 顧客マスタ.
-        app.Write("SPCSendMailList.xml", DataSet(MailInfo(smtp.Port, "物件のご案内", "[[ %顧客名% ]]様"), Customer(99, "x", "nobody@example.com")))
-        app.Write("SMobileSendMailList.xml", DataSet(MailInfo(smtp.Port, "携帯版", "[[ %顧客名% ]]様")))
+        app.Write("SPCSendMailList.xml", DataSet(MailInfoTable(smtp.Port, "物件のご案内", "[[ %顧客名% ]]様"), Customer(99, "x", "nobody@example.com")))
+        app.Write("SMobileSendMailList.xml", DataSet(MailInfoTable(smtp.Port, "携帯版", "[[ %顧客名% ]]様")))
     End Sub
 
     Private Shared Sub Run(ByVal app As AppFolder, ByVal createSchedule As String)
