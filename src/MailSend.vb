@@ -300,7 +300,7 @@ Public Class MailSend
                 ' The notification header is added only when the setting is exactly the string
                 ' "1".
                 If SharedMailParameter.DispositionNotification.Equals("1") Then
-                    mess.Header.Add("Disposition-Notification-To:" & ReplacingProhibitionWord(SharedMailParameter.MailAccountInfo.SendName) & SharedMailParameter.MailAccountInfo.MailAddress.Address)
+                    mess.Header.Add("Disposition-Notification-To:" & ReplacingProhibitionWord(SharedMailParameter.MailAccountInfo.SendName) & " <" & SharedMailParameter.MailAccountInfo.MailAddress.Address & ">")
                 End If
 
                 '添付ファイルが存在する場合は追加
@@ -318,7 +318,7 @@ Public Class MailSend
                 mess.Header.Add(HeaderLabelType.Priority, SharedMailParameter.Priority_Mobile)
 
                 If SharedMailParameter.DispositionNotification_Mobile.Equals("1") Then
-                    mess.Header.Add("Disposition-Notification-To:" & ReplacingProhibitionWord(SharedMailParameter.MailAccountInfo.SendName) & SharedMailParameter.MailAccountInfo.MailAddress.Address)
+                    mess.Header.Add("Disposition-Notification-To:" & ReplacingProhibitionWord(SharedMailParameter.MailAccountInfo.SendName) & " <" & SharedMailParameter.MailAccountInfo.MailAddress.Address & ">")
                 End If
 
                 '添付ファイルが存在する場合は追加

@@ -10,6 +10,17 @@ Public Class StockMatchingTests
         "(14, '無効 宛先', 'x@example.com', 0, ' ', 1, NULL, 0, '', 1, NULL, 0, '');" &
         "INSERT INTO 送信済みリスト (顧客番号, 物件番号, ランク, 賃料) VALUES (11, 500, 'Z', '1'), (12, 500, 'Z', '1');"
 
+    ''' <summary>Rules on 最終帯送信日 in four units and one on 最終図面送信日 for all; rule 1 starts scenario 100 of two live steps.</summary>
+    Private Const Rules As String =
+        "INSERT INTO ルールマスタ VALUES (1, '帯フォロー', 2, '10:00', 'フォロー', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 3 日後', 7), " &
+        "(2, '週', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 2 週間後', 7), " &
+        "(3, '月', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 1 ヶ月後', 7), " &
+        "(4, '年', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 1 年後', 7), " &
+        "(5, '図面', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 1 = 1', '最終図面送信日 ==> 1 日後', 7);" &
+        "INSERT INTO ルールシナリオ VALUES (1, 100, 0);" &
+        "INSERT INTO シナリオマスタ VALUES (100, 'ご案内', 1, 0, 0, 0);" &
+        "INSERT INTO ステップマスタ VALUES (100, 1, 1, 0, 10, 0), (100, 2, 2, 1, 9, 0), (100, 3, 1, 0, 9, 1);"
+
     ''' <summary>Writes the three list files; types: 10 send, 11 resend, 12 price change, 13 not sent, 14 send.</summary>
     Private Shared Sub WriteLists(ByVal app As AppFolder, ByVal smtp As SmtpSink)
         app.Write("SSendResultList.xml", DataSet(
@@ -34,7 +45,7 @@ Public Class StockMatchingTests
     <Fact>
     Public Sub MailsEnabledAddressesOfMatchedCustomersAndRecordsEachResult()
         Using app As New AppFolder(), smtp As New SmtpSink()
-            app.Sql("db/C7ProDB.mdb", Customers)
+            app.Sql("db/C7ProDB.mdb", Customers & Rules)
             WriteLists(app, smtp)
             Run(app, "0")
 
@@ -65,15 +76,7 @@ Public Class StockMatchingTests
     <Fact>
     Public Sub RulesOnTheSentFieldGiveOneScheduleADateAndRegisterTheStepMail()
         Using app As New AppFolder(), smtp As New SmtpSink()
-            app.Sql("db/C7ProDB.mdb", Customers &
-                "INSERT INTO ルールマスタ VALUES (1, '帯フォロー', 2, '10:00', 'フォロー', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 3 日後', 7), " &
-                "(2, '週', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 2 週間後', 7), " &
-                "(3, '月', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 1 ヶ月後', 7), " &
-                "(4, '年', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終帯送信日 ==> 1 年後', 7), " &
-                "(5, '図面', 2, '', '', 'SELECT * FROM 顧客マスタ WHERE 顧客番号 = 10', '最終図面送信日 ==> 1 日後', 7);" &
-                "INSERT INTO ルールシナリオ VALUES (1, 100, 0);" &
-                "INSERT INTO シナリオマスタ VALUES (100, 'ご案内', 1, 0, 0, 0);" &
-                "INSERT INTO ステップマスタ VALUES (100, 1, 1, 0, 10, 0), (100, 2, 2, 1, 9, 0), (100, 3, 1, 0, 9, 1);")
+            app.Sql("db/C7ProDB.mdb", Customers & Rules)
             WriteLists(app, smtp)
             Run(app, "1")
             WriteLists(app, smtp)
@@ -84,6 +87,8 @@ Public Class StockMatchingTests
             Assert.Equal({"1|1|" & d(today.AddDays(3)) & "|10:00|500", "2|2|" & d(today.AddDays(14)) & "||500",
                           "3|3|" & d(today.AddMonths(1)) & "||500", "4|4|" & d(today.AddYears(1)) & "||500"},
                          app.Rows("db/C7ProDB.mdb", "SELECT ルールNo, スケジュールNo, 予定日, 指定時間, 送信物件番号 FROM スケジュールマスタ WHERE 顧客番号 = 10 ORDER BY 1;"))
+            Assert.Equal({"5|1|" & d(today.AddDays(1))},
+                         app.Rows("db/C7ProDB.mdb", "SELECT ルールNo, スケジュールNo, 予定日 FROM スケジュールマスタ WHERE 顧客番号 <> 10;"))
             Dim start As Date = today.AddDays(3)
             Assert.Equal("1|100|" & d(start) & "|1|1|0|S",
                          app.Sql("db/C7ProDB.mdb", "SELECT ルールNo, シナリオID, 開始日時, 登録フラグ, 配信フラグ, 削除フラグ, 更新者 FROM 配信顧客リスト;"))
