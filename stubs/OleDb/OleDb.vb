@@ -37,7 +37,7 @@ Namespace Global.System.Data.OleDb
             If Not m.Success OrElse Not File.Exists(path) Then
                 Throw New FileNotFoundException("Database file not found: " & path, path)
             End If
-            Inner = New SqliteConnection("Data Source=" & path & ";DefaultTimeout=30")
+            Inner = New SqliteConnection("Data Source=" & path & ";Default Timeout=30")
             Inner.Open()
         End Sub
 
