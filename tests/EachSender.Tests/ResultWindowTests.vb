@@ -50,6 +50,9 @@ Public Class ResultWindowTests
 
                 form.Close()
             End Using
+            ' Lets Mono take the closed window off the display, where it would cover the next test's windows.
+            Application.DoEvents()
+            Assert.DoesNotContain("送信結果", Titles().Values)
             Dim logged = app.ReadShiftJis("EachSender_SendMailResult.log")
             Assert.Contains("顧客番号2 鈴木 一郎様：メール送信失敗", logged)
             Assert.Contains("顧客番号3 佐藤 花子様：未送信", logged)
