@@ -84,13 +84,11 @@ Public Module Screen
     <StructLayout(LayoutKind.Explicit, Size:=192)>
     Private Structure XClientMessageEvent
         <FieldOffset(0)> Public Type As Integer
-        <FieldOffset(16)> Public SendEvent As Integer
         <FieldOffset(24)> Public Display As IntPtr
         <FieldOffset(32)> Public Window As IntPtr
         <FieldOffset(40)> Public MessageType As IntPtr
         <FieldOffset(48)> Public Format As Integer
         <FieldOffset(56)> Public Data0 As IntPtr
-        <FieldOffset(64)> Public Data1 As IntPtr
     End Structure
 
     Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal name As IntPtr) As IntPtr
