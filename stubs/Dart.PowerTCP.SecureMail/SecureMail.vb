@@ -18,7 +18,7 @@ Namespace Dart.PowerTCP.SecureMail
 
     ''' <summary>One mail address with an optional display name.</summary>
     Public Class MailAddress
-        Public Property Name As String
+        Friend Property Name As String
         Public Property User As String
         Public Property Domain As String
 
