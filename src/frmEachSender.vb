@@ -7,6 +7,7 @@ Public Class frmEachSender
     Private WithEvents _bgwSend As New System.ComponentModel.BackgroundWorker()
     Private WithEvents _bgwLock As New System.ComponentModel.BackgroundWorker()
     Private WithEvents _send As New MailSend
+    Private _isClosing As Boolean
 
     Private Sub frmEachSender_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         _bgwSend.WorkerSupportsCancellation = True
@@ -37,12 +38,16 @@ Public Class frmEachSender
                     System.Windows.Forms.DialogResult.OK) Then
                 'スレッドの終了処理
                 _bgwSend.CancelAsync()
+                _isClosing = True
 
                 Logger.LogWrite("送信用BackgroundWorker終了処理を実行", Logger.MessageType.Debug, Nothing)
-                ' The completion handler shows the result window and then closes this form again;
-                ' closing it from within this handler would leave the program running.
-                e.Cancel = True
-                Return
+                ' IsBusy clears only when the completion message is handled on the UI thread, so
+                ' this wait must pump messages; a plain sleep loop would never end. The completion
+                ' handler runs inside it and, with _isClosing set, leaves the closing to this handler.
+                While (_bgwSend.IsBusy = True)
+                    System.Windows.Forms.Application.DoEvents()
+                    System.Threading.Thread.Sleep(100)
+                End While
             Else
                 e.Cancel = True
                 Return
@@ -164,7 +169,7 @@ Public Class frmEachSender
             frm.ShowDialog()
         End Using
 
-        Me.Close()
+        If Not _isClosing Then Me.Close()
     End Sub
 
     Private Sub _bgwLock_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles _bgwLock.DoWork
