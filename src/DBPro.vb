@@ -618,7 +618,7 @@ Public Class DBPro
            sql.AppendLine("  携帯送信2, ")
            sql.AppendLine("  携帯送信3")
            sql.AppendLine("FROM")
-           sql.AppendLine("  顧客マスタ ")
+           sql.AppendLine("  顧客マスタ" & SystemProperty.SelectNumber & " ")
            sql.AppendLine("WHERE")
            Try
                Dim ids As New List(Of String)

@@ -99,10 +99,11 @@ Namespace My
                     'memo送信済み一覧用xml削除
                     My.Computer.FileSystem.DeleteFile(resultListPath)
 
-                    ' This branch reads a fifth argument, so a launch with CallFormNumber 0 must
-                    ' pass at least five arguments even though the outer check only requires four.
-                    SystemProperty.IsCreateSchedule = IIf(e.CommandLine(4).ToString = "1", True, False)
-                    Logger.LogWrite("IsCreateSchedule：" & e.CommandLine(4), Logger.MessageType.Debug)
+                    ' The fifth argument is optional; without it no schedule is created.
+                    If e.CommandLine.Count >= 5 Then
+                        SystemProperty.IsCreateSchedule = IIf(e.CommandLine(4).ToString = "1", True, False)
+                        Logger.LogWrite("IsCreateSchedule：" & e.CommandLine(4), Logger.MessageType.Debug)
+                    End If
 
                 End If
 

@@ -34,8 +34,8 @@ Public Class StockMatchingTests
         app.Write("SMobileSendMailList.xml", DataSet(MailInfoTable(smtp.Port, "携帯版", "[[ %顧客名% ]]様")))
     End Sub
 
-    Private Shared Sub Run(ByVal app As AppFolder, ByVal createSchedule As String)
-        Dim p = app.Start("0", "S", "num:", "0", createSchedule)
+    Private Shared Sub Run(ByVal app As AppFolder, ByVal ParamArray args() As String)
+        Dim p = app.Start(args)
         Dim result As String = WaitWindow("送信結果")
         Assert.NotNull(result)
         CloseWindow(result)
@@ -47,7 +47,7 @@ Public Class StockMatchingTests
         Using app As New AppFolder(), smtp As New SmtpSink()
             app.Sql("db/C7ProDB.mdb", Customers & Rules)
             WriteLists(app, smtp)
-            Run(app, "0")
+            Run(app, "0", "S", "num:", "0", "0")
 
             Dim rcpts As String() = Nothing
             Assert.Equal(4, smtp.Count)
@@ -78,9 +78,9 @@ Public Class StockMatchingTests
         Using app As New AppFolder(), smtp As New SmtpSink()
             app.Sql("db/C7ProDB.mdb", Customers & Rules)
             WriteLists(app, smtp)
-            Run(app, "1")
+            Run(app, "0", "S", "num:", "0", "1")
             WriteLists(app, smtp)
-            Run(app, "1")
+            Run(app, "0", "S", "num:", "0", "1")
 
             Dim today As Date = Date.Today
             Dim d = Function(x As Date) x.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)
@@ -98,6 +98,22 @@ Public Class StockMatchingTests
                          app.Rows("db/C7ProDB.mdb", "SELECT シリアルNo, ステップNo, 送信日時, 送信済フラグ FROM 配信予定リスト ORDER BY 1;"))
             Assert.Equal("フォロー" & vbCrLf & "ステップメール「ご案内」の配信を開始（計 2回 " & d(first) & "～" & d(last) & "）" & vbCrLf,
                          app.Sql("db/C7ProDB.mdb", "SELECT メモ FROM スケジュールマスタ WHERE ルールNo = 1;").Replace(vbLf, vbCrLf).Replace(vbCr & vbCrLf, vbCrLf) & vbCrLf)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADivisionNumberMailsFromItsOwnCustomerTableAndTheScheduleArgumentMayBeLeftOut()
+        Using app As New AppFolder(), smtp As New SmtpSink()
+            ' Division 2 has tables of its own, where customer 11 has another address.
+            app.Sql("db/C7ProDB.mdb", Customers & "CREATE TABLE 顧客マスタ2 AS SELECT * FROM 顧客マスタ; CREATE TABLE 送信済みリスト2 AS SELECT * FROM 送信済みリスト;" &
+                    "UPDATE 顧客マスタ2 SET Email = 'div2@example.com' WHERE 顧客番号 = 11;")
+            app.Sql("db/C7ProMailDB.mdb", "CREATE TABLE メールフォルダ2 AS SELECT * FROM メールフォルダ;")
+            WriteLists(app, smtp)
+            Run(app, "0", "S", "num:2", "0")
+
+            Assert.NotNull(smtp.MessageTo("div2@example.com"))
+            Assert.Null(smtp.MessageTo("ichiro@example.com"))
+            Assert.Equal({"10", "11", "12", "13"}, app.Rows("db/C7ProDB.mdb", "SELECT 顧客番号 FROM 送信済みリスト2 ORDER BY 1;"))
         End Using
     End Sub
 End Class
