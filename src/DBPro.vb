@@ -621,6 +621,8 @@ Public Class DBPro
            sql.AppendLine("  顧客マスタ" & SystemProperty.SelectNumber & " ")
            sql.AppendLine("WHERE")
            Try
+               ' No customer to look up gives an empty table.
+               If numbers = String.Empty Then Return New DataTable
                Dim ids As New List(Of String)
                For Each token As String In numbers.Split(","c)
                    ids.Add(Long.Parse(token.Trim(), System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture))

@@ -65,9 +65,9 @@ Public Class SendResultDataSet
                 custNo = custNo & dsMailResult.Tables("CustSendResultList").Rows(count).Item("CustNo").ToString & ","
             End If
         Next
-        ' Drops the final comma, turning "12,15," into "12,15". At least one row must pass the
-        ' filter, because an empty string has no last character to remove.
-        custNo = custNo.Substring(0, custNo.Length - 1)
+        ' Drops the final comma, turning "12,15," into "12,15". With no row passing the filter
+        ' the result is an empty string.
+        If custNo.Length > 0 Then custNo = custNo.Substring(0, custNo.Length - 1)
         Return custNo
     End Function
 

@@ -116,4 +116,17 @@ Public Class StockMatchingTests
             Assert.Equal({"10", "11", "12", "13"}, app.Rows("db/C7ProDB.mdb", "SELECT 顧客番号 FROM 送信済みリスト2 ORDER BY 1;"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WithNoCustomerToMailTheNotSentOnesAreStillRecorded()
+        Using app As New AppFolder(), smtp As New SmtpSink()
+            app.Sql("db/C7ProDB.mdb", Customers)
+            app.Write("SSendResultList.xml", DataSet(SendResult(10, 1, ""), SendResult(13, 1, ""), Stock(500, 2)))
+            app.Write("SPCSendMailList.xml", DataSet(MailInfoTable(smtp.Port)))
+            Run(app, "0", "S", "num:", "0", "0")
+
+            Assert.Equal(0, smtp.Count)
+            Assert.Equal({"10|500", "13|500"}, app.Rows("db/C7ProDB.mdb", "SELECT 顧客番号, 物件番号 FROM 送信済みリスト WHERE 賃料 <> '1' ORDER BY 1;"))
+        End Using
+    End Sub
 End Class
