@@ -395,7 +395,7 @@ Public Class DBPro
            sb.AppendLine("FROM ")
            sb.AppendLine("  スケジュールマスタ" & SystemProperty.SelectNumber & " ")
            sb.AppendLine("WHERE  ")
-           sb.AppendLine("  '" & sql & "'  ")
+           sb.AppendLine("  " & sql & "  ")
            Try
                ExecuteReader(sb.ToString)
                If Read() Then
@@ -407,7 +407,7 @@ Public Class DBPro
                Return schedule
            Catch ex As Exception
                Logger.LogWrite("【GetSchedule】" & ex.Message, Logger.MessageType.Err, ex)
-               Return New ScheduleInfo
+               Return Nothing
            Finally
                ReaderClose()
            End Try
@@ -576,7 +576,7 @@ Public Class DBPro
            uSql.AppendLine("   メモ = '" & EscapeSql(scheduleInfo.Memo) & "',")
            uSql.AppendLine("   送信物件番号 = '" & EscapeSql(scheduleInfo.ContentsTransmittingHousing) & "'")
            uSql.AppendLine("WHERE")
-           uSql.AppendLine("   '" & sql & "'")
+           uSql.AppendLine("   " & sql)
            Try
                ExecuteNonQuery(uSql.ToString)
            Catch ex As Exception
