@@ -1,8 +1,8 @@
 Imports System.Data.OleDb
 ''' <summary>
 ''' Base for data classes over the Access databases. It holds one connection, an optional
-''' transaction and one open reader. Callers finish with AllClose, because Dispose releases none of
-''' these.
+''' transaction and one open reader. Callers finish with AllClose or Dispose, which release them
+''' unless the connection was passed in by the caller.
 ''' </summary>
 Public MustInherit Class DBWrapper
     Implements IDisposable
@@ -11,10 +11,11 @@ Public MustInherit Class DBWrapper
 
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        ' Dispose(Boolean) only records that it ran. The connection, transaction and reader are
-        ' released by AllClose alone.
+        ' Releases the connection, transaction and reader through AllClose; a second call does
+        ' nothing.
         If Not Me.disposedValue Then
             If disposing Then
+                AllClose()
             End If
         End If
         Me.disposedValue = True
@@ -90,8 +91,8 @@ Public MustInherit Class DBWrapper
     ''' </summary>
     ''' <remarks></remarks>
     Protected Sub BeginTransaction()
-        ' Replaces the stored transaction. ExecuteScalar, ExecuteReader and ExecuteNonQuery attach
-        ' it from here on.
+        ' Replaces the stored transaction. ExecuteScalar, ExecuteReader, ExecuteNonQuery and
+        ' AdapterFill attach it from here on.
         _oleDbTran = _conn.BeginTransaction()
     End Sub
 
@@ -102,7 +103,7 @@ Public MustInherit Class DBWrapper
     Protected Sub RollBack()
         Try
             ' Does nothing when no transaction was begun or passed in. The reference stays set
-            ' afterwards, and AllClose disposes it.
+            ' afterwards, and AllClose disposes it unless the caller passed the connection in.
             If Not _oleDbTran Is Nothing Then _oleDbTran.Rollback()
         Catch ex As Exception
             Logger.LogWrite("【RollBack】" & ex.Message, Logger.MessageType.Err, ex)
@@ -339,9 +340,10 @@ Public MustInherit Class DBWrapper
                 End If
                 command.Connection = _conn
                 command.CommandText = sql
-                ' The result is converted to Integer on assignment, so the first column of the
-                ' first row must be convertible to Integer.
-                ret = command.ExecuteScalar()
+                ' The result is converted to Integer on assignment; NULL, as from MAX over no
+                ' rows, leaves 0.
+                Dim value As Object = command.ExecuteScalar()
+                If Not IsDBNull(value) Then ret = value
 
             End Using
             Return ret
@@ -382,8 +384,8 @@ Public MustInherit Class DBWrapper
     Protected Function AdapterFill(ByVal sql As String) As DataTable
         Dim datatable As New DataTable
         Try
-            ' Unlike the other SQL wrappers, the command here gets no transaction assigned.
             Using oleDbComm As New OleDbCommand(sql, _conn)
+                If _oleDbTran IsNot Nothing Then oleDbComm.Transaction = _oleDbTran
                 Using adapter As New OleDbDataAdapter(oleDbComm)
                     Try
                         adapter.Fill(datatable)
@@ -407,6 +409,7 @@ Public MustInherit Class DBWrapper
     Protected Sub AdapterFill(ByVal sql As String, ByRef datatable As DataTable)
         Try
             Using oleDbComm As New OleDbCommand(sql, _conn)
+                If _oleDbTran IsNot Nothing Then oleDbComm.Transaction = _oleDbTran
                 Using adapter As New OleDbDataAdapter(oleDbComm)
                     Try
                         adapter.Fill(datatable)
@@ -496,8 +499,8 @@ Public MustInherit Class DBWrapper
         Try
 
             ' The transaction and reader are released before the connection closes underneath
-            ' them.
-            If Not _oleDbTran Is Nothing Then
+            ' them. A connection passed in by the caller, and its transaction, stay the caller's.
+            If _isNewConn AndAlso Not _oleDbTran Is Nothing Then
                 _oleDbTran.Dispose()
             End If
 
@@ -512,9 +515,7 @@ Public MustInherit Class DBWrapper
             _oleDbTran = Nothing
             _oleDbReader = Nothing
             _oleDbAdapter = Nothing
-            ' Runs whatever the constructor did, so a connection passed in by the caller is closed
-            ' and disposed here too.
-            ConnClose()
+            If _isNewConn Then ConnClose()
         Catch ex As Exception
             Logger.LogWrite("【AllClose】" & ex.Message, Logger.MessageType.Err, ex)
         End Try
