@@ -1236,10 +1236,9 @@ Public Class MailSend
                         End If
 
                         lastDate = stphscdDate
-                        ' maxCnt ends as the ステップNo of the last row, not as a row count. With step
-                        ' numbers 1, 2 and 5, the rows get シリアルNo 1, 2 and 3, but maxCnt is 5,
-                        ' which the schedule memo shows as the total.
-                        maxCnt = stepmailCnt
+                        ' maxCnt counts the rows: with step numbers 1, 2 and 5, the rows get シリアルNo
+                        ' 1, 2 and 3, and the schedule memo shows 3 as the total.
+                        maxCnt = serialNo
                     End If
                     ' Each step is dated from the previous step's computed date, not from the
                     ' start date, so the intervals add up. With start day D, intervals of 3 and 7
