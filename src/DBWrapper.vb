@@ -115,11 +115,11 @@ Public MustInherit Class DBWrapper
     ''' トランザクション終了
     ''' </summary>
     ''' <remarks></remarks>
-    Protected Sub Comit()
+    Protected Sub Commit()
         Try
             If Not _oleDbTran Is Nothing Then _oleDbTran.Commit()
         Catch ex As Exception
-            Logger.LogWrite("【Comit】" & ex.Message, Logger.MessageType.Err, ex)
+            Logger.LogWrite("【Commit】" & ex.Message, Logger.MessageType.Err, ex)
             Throw ex
         End Try
     End Sub

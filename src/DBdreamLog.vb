@@ -46,7 +46,7 @@ Public Class DBdreamLog
             ' entry.
             If SystemProperty.CallFormNumber = 0 Then
                 '送信履歴
-                logtype = SendResultDataSet.GetStockFildes("ActionLogType")
+                logtype = SendResultDataSet.GetStockFields("ActionLogType")
                 logaction = String.Empty
                 ' A logtype outside 0 to 3 leaves the Action column empty instead of failing.
                 Select Case logtype
@@ -60,7 +60,7 @@ Public Class DBdreamLog
                         logaction = "賃料変更画像送信(自動)"
                 End Select
 
-                stock = "物件No-" & SendResultDataSet.GetStockFildes("StockNo")
+                stock = "物件No-" & SendResultDataSet.GetStockFields("StockNo")
                 StrInsert = "INSERT INTO LogData ([Date], [User], [Action], " & _
                      "[Func01], [Func02], [Func03], [Func04], [Func05], [Func06], " & _
                      "[Func07], [Func08], [Func09], [Func10]) " & _

@@ -534,7 +534,7 @@ Public Class MailSend
             ' call.
             out = Regex.Replace(word,
                                "[\uFF61-\uFF9F]+",
-                               AddressOf HarfKanaReplacer)
+                               AddressOf HalfKanaReplacer)
         End If
         Return out
     End Function
@@ -545,7 +545,7 @@ Public Class MailSend
     ''' <param name="m">Match</param>
     ''' <returns>全角に変換された文字</returns>
     ''' <remarks></remarks>
-    Private Function HarfKanaReplacer(ByVal m As Match) As String
+    Private Function HalfKanaReplacer(ByVal m As Match) As String
         Dim changeStr As String = m.ToString()
         changeStr = StrConv(changeStr, VbStrConv.Wide)
         Return changeStr
@@ -573,10 +573,10 @@ Public Class MailSend
                     ' MakeCustSchedule runs once per condition row with the same rule. A rule
                     ' without condition rows creates nothing. Repeated runs rely on CheckSchedule
                     ' in SaveSchedule to avoid inserting the same date twice.
-                    Dim listRulePulsCondition As List(Of RuleInfo) = db.GetCondition(rsRule.RuleNo)
+                    Dim listRulePlusCondition As List(Of RuleInfo) = db.GetCondition(rsRule.RuleNo)
                     Dim strMonth As String = Format(Now, "yyyy/MM")
 
-                    For Each rsRulePulsCondition As RuleInfo In listRulePulsCondition
+                    For Each rsRulePlusCondition As RuleInfo In listRulePlusCondition
                         MakeCustSchedule(rsRule, strMonth, strCustNo)
                     Next
                     blnFlg = True
@@ -782,7 +782,7 @@ Public Class MailSend
                         .ScheduledDay = strSchedule
                         .CorrespondenceDay = ""
                         .Memo = uRule.Memo
-                        .ContentsTransmittingHousing = SendResultDataSet.GetStockFildes("StockNo")
+                        .ContentsTransmittingHousing = SendResultDataSet.GetStockFields("StockNo")
                     End With
 
                     db.InsertSchedule(scheduleInfo)
@@ -1170,7 +1170,7 @@ Public Class MailSend
         Dim ret As Boolean
         Dim strSql As String = String.Empty
         Dim serialNo As Integer = 1
-        Dim stphscdDate As Date
+        Dim stepScheduleDate As Date
         Dim stepmailCnt As Integer = 0
         Dim intervalCnt As Integer = 0
         Dim stepmailIntervalUnit As Integer = 0
@@ -1202,7 +1202,7 @@ Public Class MailSend
                     stepmailIntervalUnit = CInt(dtRow.Item("間隔単位"))
                     stepmailTime = CInt(dtRow.Item("配信時間"))
 
-                    stphscdDate = GetStepIntervalDate(srcDate, intervalCnt, stepmailIntervalUnit, stepmailTime)
+                    stepScheduleDate = GetStepIntervalDate(srcDate, intervalCnt, stepmailIntervalUnit, stepmailTime)
                     strSql = "INSERT INTO 配信予定リスト " & _
                                         "(顧客リストID,シリアルNo,ステップNo,送信日時,送信済フラグ,分割番号,更新日時,更新者) " & _
                                     "VALUES " & _
@@ -1212,7 +1212,7 @@ Public Class MailSend
                     strSql = Replace(strSql, "%シリアルNo%", serialNo.ToString)
                     strSql = Replace(strSql, "%ステップNo%", stepmailCnt.ToString)
                     If isSettingStartDate Then
-                        strSql = Replace(strSql, "%送信日時%", stphscdDate.ToString("yyyy/MM/dd HH:mm:ss", DateTimeFormatInfo.InvariantInfo)) '開始日時
+                        strSql = Replace(strSql, "%送信日時%", stepScheduleDate.ToString("yyyy/MM/dd HH:mm:ss", DateTimeFormatInfo.InvariantInfo)) '開始日時
                     Else
                         strSql = Replace(strSql, "#%送信日時%#", "NULL") '開始日時
                     End If
@@ -1232,10 +1232,10 @@ Public Class MailSend
                         ' exists. Otherwise the caller's variables keep their previous values, and
                         ' the caller writes no memo either.
                         If serialNo = 1 Then
-                            firstDate = stphscdDate
+                            firstDate = stepScheduleDate
                         End If
 
-                        lastDate = stphscdDate
+                        lastDate = stepScheduleDate
                         ' maxCnt counts the rows: with step numbers 1, 2 and 5, the rows get シリアルNo
                         ' 1, 2 and 3, and the schedule memo shows 3 as the total.
                         maxCnt = serialNo
@@ -1244,7 +1244,7 @@ Public Class MailSend
                     ' start date, so the intervals add up. With start day D, intervals of 3 and 7
                     ' days and 配信時間 10, step 1 lands on D+3 at 10:00 and step 2 on D+10 at 10:00,
                     ' because GetStepIntervalDate drops the time before adding.
-                    srcDate = stphscdDate
+                    srcDate = stepScheduleDate
                     serialNo = serialNo + 1
                 Next
 

@@ -24,6 +24,6 @@ Public Class ScheduleInfo
     Public Property CorrespondenceSchedule As String
     Public Property ContentsTransmittingHousing As String
     Public Property ScheduleRank As String
-    Public Property FinishingHotice As String
+    Public Property FinishingNotice As String
 
 End Class

@@ -37,16 +37,16 @@ Public Class SendResultDataSet
     ''' <summary>
     ''' 在庫情報取得
     ''' </summary>
-    ''' <param name="filedsName"></param>
+    ''' <param name="fieldName"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function GetStockFildes(ByVal filedsName As String) As String
+    Public Shared Function GetStockFields(ByVal fieldName As String) As String
         ' A missing table, row or column, or no loaded data, gives an empty string instead of an
         ' error. A DBNull value also gives an empty string.
         Try
-            GetStockFildes = dsMailResult.Tables("Stock").Rows(0).Item(filedsName).ToString
+            GetStockFields = dsMailResult.Tables("Stock").Rows(0).Item(fieldName).ToString
         Catch ex As Exception
-            GetStockFildes = String.Empty
+            GetStockFields = String.Empty
         End Try
     End Function
 
@@ -75,10 +75,10 @@ Public Class SendResultDataSet
     ''' 在庫情報取得
     ''' </summary>
     ''' <param name="custId"></param>
-    ''' <param name="filedsName"></param>
+    ''' <param name="fieldName"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function GetSendResultFildes(ByVal custId As Long, ByVal filedsName As String) As String
+    Public Shared Function GetSendResultFields(ByVal custId As Long, ByVal fieldName As String) As String
         Try
             Dim getRows() As DataRow
             Dim result As String = Nothing
@@ -86,7 +86,7 @@ Public Class SendResultDataSet
             ' '12'. Only the first matching row is used.
             getRows = dsMailResult.Tables("CustSendResultList").Select("CustNo = '" & CType(custId, String) & "'")
             '2012-4-19にお客様の再送メール機能を追加「已成功地新加了客户的重新发送邮件功能」
-            result = getRows(0)(filedsName).ToString
+            result = getRows(0)(fieldName).ToString
             Return result
         Catch ex As Exception
             ' An unknown customer number or column name gives an empty string.

@@ -475,12 +475,12 @@ Namespace My
         ''' dialog is never closed.
         ''' </summary>
         Private Shared Sub Application_ThreadException(ByVal sender As Object, ByVal e As System.Threading.ThreadExceptionEventArgs)
-            ParamFiileDelete()
+            ParamFileDelete()
             ShowErrorMessage(e.Exception, "Application.ThreadExceptionによる例外通知です。")
         End Sub
 
         Private Shared Sub Application_UnhandledException(ByVal sender As Object, ByVal e As UnhandledExceptionEventArgs)
-            ParamFiileDelete()
+            ParamFileDelete()
             Dim ex As Exception = CType(e.ExceptionObject, Exception)
             If Not ex Is Nothing Then
                 ShowErrorMessage(ex, "Application.UnhandledExceptionによる例外通知です。")
@@ -492,10 +492,10 @@ Namespace My
             MessageBox.Show("システムエラーが発生しました。" & ControlChars.CrLf & "ご不便をお掛けしまして申し訳ございません" & ControlChars.CrLf & "お手数ですがサポートまでお問い合わせ下さい", "システムエラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Sub
 
-        '''<sumary>
+        '''<summary>
         ''' パラメータファイル削除処理
-        '''</sumary>
-        Private Shared Sub ParamFiileDelete()
+        '''</summary>
+        Private Shared Sub ParamFileDelete()
 
             Dim fileName As New Hashtable
 
@@ -517,12 +517,12 @@ Namespace My
             End Try
         End Sub
 
-        '''<sumary>
+        '''<summary>
         ''' 強制終了処理
-        '''</sumary>
+        '''</summary>
         Private Shared Sub ForcedTermination(ByVal msg As String)
             Logger.LogWrite(msg, Logger.MessageType.Log)
-            ParamFiileDelete()
+            ParamFileDelete()
             ' The exit code is 0 even though this path is only used for failures.
             System.Environment.Exit(0)
         End Sub
