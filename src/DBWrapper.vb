@@ -465,9 +465,9 @@ Public MustInherit Class DBWrapper
             If isMailDB Then
                 ' With AppPath "C:\App" this gives "C:\App\db\C7ProMailDB.mdb".
                 ' AddBackslashEndsWith lets AppPath come with or without a trailing "\".
-                dataSource = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & "db\C7ProMailDB.mdb"
+                dataSource = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemDefine.MAIL_DATASOURCE
             Else
-                dataSource = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & "db\C7ProDB.mdb"
+                dataSource = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemDefine.PROGRE_DATASOURCE
             End If
 
             password = "YOUR_DB_PASSWORD"

@@ -86,7 +86,7 @@ Public Class DBMail
         End If
 
         ' Stored with a trailing backslash, as 送信済フォルダ\.
-        Sql.AppendLine(" '" & Utils.AddBackslashEndsWith("送信済フォルダ", "\") & "', ")  '保存フォルダ
+        Sql.AppendLine(" '" & Utils.AddBackslashEndsWith(SystemDefine.SEND_MAIL_DIR, "\") & "', ")  '保存フォルダ
         Sql.AppendLine(" " & SharedMailParameter.MailAccountInfo.AccountId & ", ")                                               'アカウントID
 
         Sql.AppendLine("  0, ")                                                 '担当ID

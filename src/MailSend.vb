@@ -336,8 +336,8 @@ Public Class MailSend
 
             '送信済フォルダにEMLファイル作成
             Dim sendComp As String = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") _
-                                        & Utils.AddBackslashEndsWith("mail" & SystemProperty.SelectNumber, "\") _
-                                        & Utils.AddBackslashEndsWith("送信済フォルダ", "\")
+                                        & Utils.AddBackslashEndsWith(SystemDefine.MAIL_DIR & SystemProperty.SelectNumber, "\") _
+                                        & Utils.AddBackslashEndsWith(SystemDefine.SEND_MAIL_DIR, "\")
 
             If Not Directory.Exists(sendComp) Then
                 Directory.CreateDirectory(sendComp)

@@ -213,7 +213,7 @@ Public Class frmEachSender
     ''' <remarks>10秒毎に作成し続ける</remarks>
     Private Sub CreateLockFile()
         'ロックファイルのパスを取得
-        Dim path As String = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & "eachsenderlock"
+        Dim path As String = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemDefine.LOCK_FILE
         'ファイルに書き込む内容を取得
         Dim WriteText As String = Format(Now(), "yyyy/MM/dd HH:mm:ss") & Chr(13) & Chr(10) & SystemProperty.UniqueName
 
@@ -232,7 +232,7 @@ Public Class frmEachSender
     ''' <remarks></remarks>
     Private Sub DeleteLockFile()
         'ロックファイルのパスを取得
-        Dim path As String = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & "eachsenderlock"
+        Dim path As String = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemDefine.LOCK_FILE
 
         Try
             If (System.IO.File.Exists(path) = True) Then

@@ -56,7 +56,7 @@ Namespace My
                 If (SystemProperty.CallFormNumber = 0) Then
 
                     Dim resultListPath As String = _
-                        Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & "SendResultList.xml"
+                        Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.SEND_RESULT_FILE
 
                     '送信済み実績データを読込、送信実績リストの取得を行う
                     If SendResultDataSet.ReadXML(resultListPath) = False Then
@@ -108,8 +108,8 @@ Namespace My
                 End If
 
                 'PC・携帯送信リストパスを取得
-                sendListPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & "PCSendMailList.xml"
-                sendCustListPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & "MobileSendMailList.xml"
+                sendListPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.PC_SEND_FILE
+                sendCustListPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.MOBILE_SEND_FILE
 
                 'PC送信リストbodyのXML読込
                 If File.Exists(sendListPath) Then
@@ -500,9 +500,9 @@ Namespace My
             Dim fileName As New Hashtable
 
             'Addressファイルのパス取得
-            fileName.Add("pcFile", Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & "PCSendMailList.xml")
-            fileName.Add("mobileFile", Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & "MobileSendMailList.xml")
-            fileName.Add("resultFile", Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & "SendResultList.xml")
+            fileName.Add("pcFile", Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.PC_SEND_FILE)
+            fileName.Add("mobileFile", Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.MOBILE_SEND_FILE)
+            fileName.Add("resultFile", Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.SEND_RESULT_FILE)
 
             ' A single Try covers the whole loop. A failure deleting one file skips the remaining
             ' files, and Hashtable key order is not fixed.
