@@ -455,7 +455,6 @@ Public Class DBPro
        ''' <remarks></remarks>
        Public Function GetMaxScheduleNo(ByVal custNo As Long) As Integer
            Dim sb As New StringBuilder
-           Dim scheduleInfos As New Hashtable
            sb.AppendLine("SELECT ")
            sb.AppendLine("  顧客番号, ")
            sb.AppendLine("  MAX(スケジュールNo) AS 新スケジュールNo ")
@@ -628,8 +627,7 @@ Public Class DBPro
                    ids.Add(Long.Parse(token.Trim(), System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture))
                Next
                sql.AppendLine("  顧客番号 IN (" & String.Join(",", ids) & ")")
-               Dim dt As DataTable = AdapterFill(sql.ToString)
-               Return dt
+               Return AdapterFill(sql.ToString)
            Catch ex As Exception
                Logger.LogWrite("GetMailSendCustData" & ex.Message, Logger.MessageType.Err, ex)
                Return Nothing

@@ -528,10 +528,9 @@ Public MustInherit Class DBWrapper
     Private Sub ConnClose()
 
         If Not _conn Is Nothing Then
-            Dim connState As ConnectionState = _conn.State
             ' Close is skipped on an already closed connection. Setting _conn to Nothing makes a
             ' repeated call do nothing.
-            If connState <> ConnectionState.Closed Then
+            If _conn.State <> ConnectionState.Closed Then
                 _conn.Close()
             End If
             _conn.Dispose()

@@ -12,10 +12,7 @@ Public Class DBdreamLog
         Dim myConnection As New OleDbConnection()
 
         Dim strDBPath As String
-        Dim arrData As New ArrayList()
-        Dim arrSql As New ArrayList()
 
-        Dim strUserId As String = "Admin"
         Dim strPassWord As String = "<DB_PASSWORD>"
 
         strDBPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & "log\C_2000-"
@@ -36,10 +33,8 @@ Public Class DBdreamLog
             myConnection.Open()
 
             Dim StrInsert As String
-            Dim intlog As Integer = 0
             Dim logtype As Integer
             Dim logaction As String
-            Dim loginfo As String
             Dim stock As String
             Dim paramValues As String()
             ' CallFormNumber 0 writes the send-history entry. Any other value writes the bulk-mail

@@ -546,9 +546,7 @@ Public Class MailSend
     ''' <returns>全角に変換された文字</returns>
     ''' <remarks></remarks>
     Private Function HalfKanaReplacer(ByVal m As Match) As String
-        Dim changeStr As String = m.ToString()
-        changeStr = StrConv(changeStr, VbStrConv.Wide)
-        Return changeStr
+        Return StrConv(m.ToString(), VbStrConv.Wide)
     End Function
 
 #End Region
@@ -566,8 +564,6 @@ Public Class MailSend
         ' Without a connection, nothing is scheduled.
         If Not db.DBConn Is Nothing Then
             Try
-                Dim blnFlg As Boolean = False
-
                 Dim listRule As List(Of RuleInfo) = db.GetFixedCondition(strSelectField)
                 For Each rsRule As RuleInfo In listRule
                     ' MakeCustSchedule runs once per condition row with the same rule. A rule
@@ -579,7 +575,6 @@ Public Class MailSend
                     For Each rsRulePlusCondition As RuleInfo In listRulePlusCondition
                         MakeCustSchedule(rsRule, strMonth, strCustNo)
                     Next
-                    blnFlg = True
                 Next
             Catch ex As Exception
                 Logger.LogWrite("【ScheduleRequest】" + ex.Message, Logger.MessageType.Err, ex)
@@ -995,10 +990,7 @@ Public Class MailSend
 
         Logger.LogWrite("【SaveRuleStepmailData】START", Logger.MessageType.Debug)
         Try
-            Dim retBool As Boolean
-
-            retBool = SaveCustomer(Cn, ruleNo, customerNo, scheduleNo, scenarioId, scenarioflg, scenarioName, startTrigger, scheduleDate)
-            If retBool = False Then
+            If SaveCustomer(Cn, ruleNo, customerNo, scheduleNo, scenarioId, scenarioflg, scenarioName, startTrigger, scheduleDate) = False Then
                 Return False
             End If
 
@@ -1043,7 +1035,7 @@ Public Class MailSend
         Dim ret As Boolean
         Dim custlistId As Integer = 0
         Dim strSql As String = String.Empty
-        Dim startDate As Date = #12:00:00 AM#
+        Dim startDate As Date = Date.MinValue
         Dim isAutoEntry As Boolean = False
         Dim memo As String = String.Empty
 
@@ -1052,8 +1044,8 @@ Public Class MailSend
         Dim maxCntSchedule As Integer
 
         Try
-            ' When the scenario's 配信フラグ is off, startDate stays at its initial #12:00:00 AM#,
-            ' which is Date.MinValue and later means "no start date". 開始日時 and every 送信日時 are then
+            ' When the scenario's 配信フラグ is off, startDate stays at its initial Date.MinValue,
+            ' which later means "no start date". 開始日時 and every 送信日時 are then
             ' stored as NULL, and no memo is written. When it is on, 開始時期 0 starts from the rule
             ' schedule's date and any other value starts from today.
             If scenarioflg = True Then

@@ -81,13 +81,11 @@ Public Class SendResultDataSet
     Public Shared Function GetSendResultFields(ByVal custId As Long, ByVal fieldName As String) As String
         Try
             Dim getRows() As DataRow
-            Dim result As String = Nothing
             ' CustNo is compared as text, so the Long is written as plain digits, e.g. 12 becomes
             ' '12'. Only the first matching row is used.
-            getRows = dsMailResult.Tables("CustSendResultList").Select("CustNo = '" & CType(custId, String) & "'")
+            getRows = dsMailResult.Tables("CustSendResultList").Select("CustNo = '" & custId & "'")
             '2012-4-19にお客様の再送メール機能を追加「已成功地新加了客户的重新发送邮件功能」
-            result = getRows(0)(fieldName).ToString
-            Return result
+            Return getRows(0)(fieldName).ToString
         Catch ex As Exception
             ' An unknown customer number or column name gives an empty string.
             Return String.Empty
@@ -106,7 +104,7 @@ Public Class SendResultDataSet
         Dim info As New SendResultInfo
         Try
             Dim getRows() As DataRow
-            getRows = dsMailResult.Tables("CustSendResultList").Select("CustNo = '" & CType(custId, String) & "'")
+            getRows = dsMailResult.Tables("CustSendResultList").Select("CustNo = '" & custId & "'")
             If getRows IsNot Nothing Then
                 Dim typeStr as string
                 ' When no row matches, Select gives an empty array, so this index throws and the
@@ -194,7 +192,7 @@ Public Class SendResultDataSet
         Dim getRows() As DataRow
         ' This Select is outside the Try, so a missing table or an unloaded DataSet raises to the
         ' caller instead of returning Nothing.
-        getRows = dsMailResult.Tables("CustSendResultList").Select("SendResultType = '" & CType(1, String) & "'")
+        getRows = dsMailResult.Tables("CustSendResultList").Select("SendResultType = '1'")
 
         ' One row that fails to convert discards the whole list and returns Nothing.
         Try
@@ -262,7 +260,7 @@ Public Class SendResultDataSet
         Dim info As New CustInfo
         Try
             Dim getRows() As DataRow
-            getRows = dsMailResult.Tables("CustSendResultList").Select("CustNo = '" & CType(custId, String) & "'")
+            getRows = dsMailResult.Tables("CustSendResultList").Select("CustNo = '" & custId & "'")
 
             info.CustNo = getRows(0).Item("CustNo").ToString
             info.ReceptionHistory = getRows(0).Item("CustHistory").ToString
@@ -271,22 +269,22 @@ Public Class SendResultDataSet
             If getRows(0).Item("ObiDate").ToString <> String.Empty Then
                 ' When ObiDate is filled, only LastObiSendDay is set and the other five dates are
                 ' not checked.
-                info.LastObiSendDay = Format((Now), "yyyy/MM/dd")
+                info.LastObiSendDay = Format(Now, "yyyy/MM/dd")
             Else
                 If getRows(0).Item("GenshiDate").ToString <> String.Empty Then
-                    info.LastGenshiSendDay = Format((Now), "yyyy/MM/dd")
+                    info.LastGenshiSendDay = Format(Now, "yyyy/MM/dd")
                 End If
                 If getRows(0).Item("ZumenDate").ToString <> String.Empty Then
-                    info.LastZumenSendDay = Format((Now), "yyyy/MM/dd")
+                    info.LastZumenSendDay = Format(Now, "yyyy/MM/dd")
                 End If
                 If getRows(0).Item("MadoriDate").ToString <> String.Empty Then
-                    info.LastMadoriSendDay = Format((Now), "yyyy/MM/dd")
+                    info.LastMadoriSendDay = Format(Now, "yyyy/MM/dd")
                 End If
                 If getRows(0).Item("PhotoDate").ToString <> String.Empty Then
-                    info.LastPhotoSendDay = Format((Now), "yyyy/MM/dd")
+                    info.LastPhotoSendDay = Format(Now, "yyyy/MM/dd")
                 End If
                 If getRows(0).Item("MapDate").ToString <> String.Empty Then
-                    info.LastMapSendDay = Format((Now), "yyyy/MM/dd")
+                    info.LastMapSendDay = Format(Now, "yyyy/MM/dd")
                 End If
             End If
             Return info

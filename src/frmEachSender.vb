@@ -31,7 +31,7 @@ Public Class frmEachSender
 
         If (_bgwSend.IsBusy = True) Then
             '送信中
-            If (System.Windows.Forms.MessageBox.Show("メール送信処理中です。" & Chr(13) & Chr(10) & _
+            If (System.Windows.Forms.MessageBox.Show("メール送信処理中です。" & vbCrLf & _
                                                      "送信処理を中止しますか？", "確認", _
                                                      System.Windows.Forms.MessageBoxButtons.OKCancel, _
                                                      System.Windows.Forms.MessageBoxIcon.Question) = _
@@ -86,7 +86,7 @@ Public Class frmEachSender
         ' Only requests cancellation; the window closes later from the completion handler.
         If (_bgwSend.IsBusy = True) Then
             '送信中
-            If (System.Windows.Forms.MessageBox.Show("メール送信処理中です。" & Chr(13) & Chr(10) & _
+            If (System.Windows.Forms.MessageBox.Show("メール送信処理中です。" & vbCrLf & _
                                                      "送信処理を中止しますか？", "確認", _
                                                      System.Windows.Forms.MessageBoxButtons.OKCancel, _
                                                      System.Windows.Forms.MessageBoxIcon.Question) = _
@@ -144,21 +144,20 @@ Public Class frmEachSender
     End Sub
 
     Private Sub _bgwSend_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles _bgwSend.RunWorkerCompleted
-        Dim worker As System.ComponentModel.BackgroundWorker = CType(sender, System.ComponentModel.BackgroundWorker)
         Dim result As String
 
         ' Cancelled must be checked first, because reading e.Result after a cancellation throws.
         If (e.Cancelled = True) Then
             Logger.LogWrite("送信スレッドを途中でキャンセル", Logger.MessageType.Debug, Nothing)
-            result = "送信処理を中断しました。" & Chr(13) & Chr(10)
+            result = "送信処理を中断しました。" & vbCrLf
 
         ElseIf (CBool(e.Result) = True) Then
             Logger.LogWrite("送信スレッドが終了", Logger.MessageType.Debug, Nothing)
-            result = "送信処理が終了しました。" & Chr(13) & Chr(10)
+            result = "送信処理が終了しました。" & vbCrLf
         Else
             Logger.LogWrite("送信スレッドが異常終了", Logger.MessageType.Log, Nothing)
             ' An abnormal end shows the same message as a normal one; only the log level differs.
-            result = "送信処理が終了しました。" & Chr(13) & Chr(10)
+            result = "送信処理が終了しました。" & vbCrLf
         End If
 
         'ResultをフォームにもたせてShowDialogメソッドで表示
@@ -215,7 +214,7 @@ Public Class frmEachSender
         'ロックファイルのパスを取得
         Dim path As String = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemDefine.LOCK_FILE
         'ファイルに書き込む内容を取得
-        Dim WriteText As String = Format(Now(), "yyyy/MM/dd HH:mm:ss") & Chr(13) & Chr(10) & SystemProperty.UniqueName
+        Dim WriteText As String = Format(Now(), "yyyy/MM/dd HH:mm:ss") & vbCrLf & SystemProperty.UniqueName
 
         Try
             ' Code page 932 is Shift_JIS. Each call overwrites the file with a fresh timestamp; a

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Dart.PowerTCP.SecureMail
-Imports EachSender.LogUtils
 
 Public Class frmSendMailResult
 
