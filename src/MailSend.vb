@@ -66,7 +66,7 @@ Public Class MailSend
 
         Dim pcList As List(Of MailInfo) = SharedMailParameter.GetAll()                          'PCリスト
         Dim mobileList As List(Of MailInfo) = SharedMailParameter.GetMobileAll()                'ケータイリスト
-        Dim errcnt As Integer = 0
+        Dim processedCount As Integer = 0
         Dim alSendCustNo As New ArrayList
 
         Try
@@ -141,8 +141,8 @@ Public Class MailSend
                 ' The counter advances for failures as well as successes, so the reported progress
                 ' runs from 1 up to pcList.Count + mobileList.Count. With 3 PC and 2 mobile
                 ' entries it ends at 5.
-                errcnt = errcnt + 1
-                bgw.ReportProgress(errcnt)              'プログレスバーに値を設定する
+                processedCount = processedCount + 1
+                bgw.ReportProgress(processedCount)              'プログレスバーに値を設定する
             Next
 
             '携帯へメール送信する
@@ -186,8 +186,8 @@ Public Class MailSend
                         info.SendResult = Now.ToString & " [携帯] 顧客番号" & info.CustNo & " " & info.CustName & "様：メール送信失敗"
                     End If
 
-                    errcnt = errcnt + 1
-                    bgw.ReportProgress(errcnt)          'プログレスバーに値を設定する
+                    processedCount = processedCount + 1
+                    bgw.ReportProgress(processedCount)          'プログレスバーに値を設定する
                 Next
             End If
 

@@ -50,7 +50,7 @@ Namespace My
                 Dim dtAllHitMailCust As DataTable = Nothing
 
                 Dim sendListPath As String
-                Dim sendCustListPath As String
+                Dim mobileSendListPath As String
 
                 'スケジュールPC送信一覧作成は常に実行
                 If (SystemProperty.CallFormNumber = 0) Then
@@ -109,7 +109,7 @@ Namespace My
 
                 'PC・携帯送信リストパスを取得
                 sendListPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.PC_SEND_FILE
-                sendCustListPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.MOBILE_SEND_FILE
+                mobileSendListPath = Utils.AddBackslashEndsWith(SystemProperty.AppPath, "\") & SystemProperty.UniqueName & SystemDefine.MOBILE_SEND_FILE
 
                 'PC送信リストbodyのXML読込
                 If File.Exists(sendListPath) Then
@@ -194,13 +194,13 @@ Namespace My
                 End If
 
                 'MobileSendMailList.xmlが残っているとき処理開始
-                If File.Exists(sendCustListPath) Then
+                If File.Exists(mobileSendListPath) Then
 
                     'メール取得顧客データセットをメモリに格納
                     Dim sendCustListForMobileDS As DataSet = Nothing
                     Try
                         sendCustListForMobileDS = New DataSet
-                        sendCustListForMobileDS.ReadXml(sendCustListPath)
+                        sendCustListForMobileDS.ReadXml(mobileSendListPath)
                         'メールテーブルをコピー
                         Dim MailParamDT As DataTable = sendCustListForMobileDS.Tables("MailInfo")
 
@@ -253,7 +253,7 @@ Namespace My
                         End If
 
                         'memo保険用XML削除
-                        My.Computer.FileSystem.DeleteFile(sendCustListPath)
+                        My.Computer.FileSystem.DeleteFile(mobileSendListPath)
 
                     Catch ex As Exception
                         Logger.LogWrite(ex.Message, Logger.MessageType.Err, ex)
